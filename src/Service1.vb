@@ -61,7 +61,13 @@ Public Class Service1
 
 #End Region
 
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        t = New System.Threading.Thread(AddressOf newSMSServer.StartSMSServer)
+        t.Start()
+    End Sub
+
     Protected Overrides Sub OnStop()
+        newSMSServer.StopSMSServer()
     End Sub
 
 End Class
