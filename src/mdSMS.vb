@@ -13,7 +13,7 @@ Module mdSMS
     Private buffer As String
     Private checkSMSQueueThread As Thread
     Private checkSMSQueueThreadStart As System.Threading.ThreadStart = New System.Threading.ThreadStart(AddressOf checkSMSQueue)
-    Private newrs232 As OpenNETCF.IO.Ports.SerialPort
+    Public newrs232 As OpenNETCF.IO.Ports.SerialPort
     Public recvStatus As Boolean
     Public DebugEventlog As New System.Diagnostics.EventLog
     Public DebugToEventLog As Boolean
@@ -295,6 +295,7 @@ End Module
         Public Sub StopSMSServer()
             Try
                 StartProg.SMSServerStop()
+                newrs232.Close()
             Catch ex As Exception
             End Try
         End Sub
@@ -338,6 +339,7 @@ End Module
 
         Public Sub SMSServerStop()
             tServer.Abort()
+            UDPServer.Close()
             tServer.Join()
         End Sub
 

@@ -90,4 +90,9 @@ Public Class SerialPort
     Public Sub DiscardOutBuffer()
         writer.Flush()
     End Sub
+
+    Public Sub Close()
+        writer.Close()
+        reader.Close()
+    End Sub
 End Class

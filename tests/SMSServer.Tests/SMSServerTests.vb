@@ -24,10 +24,12 @@ Public Class SMSServerTests
                 client.Send(Text.Encoding.ASCII.GetBytes("4712345678:Hello" & vbCr), 17, "127.0.0.1", port)
                 client.Send(Text.Encoding.ASCII.GetBytes("4787654321:World" & vbCr), 17, "127.0.0.1", port)
                 Assert.Equal({"SMS to 4712345678: Hello", "SMS to 4787654321: World"}, modem.WaitFor(2))
+                Threading.Thread.Sleep(1000) ' the modem confirms the last SMS
                 server.StopSMSServer()
                 client.Send(Text.Encoding.ASCII.GetBytes("4712345678:Again"), 16, "127.0.0.1", port)
                 Threading.Thread.Sleep(11000)
                 Assert.Equal(2, modem.WaitFor(2).Length)
+                Assert.DoesNotContain(":" & port.ToString("X4") & " ", File.ReadAllText("/proc/net/udp")) ' the stopped server let its port go
             End Using
         End Using
     End Sub
