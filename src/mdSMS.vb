@@ -76,11 +76,13 @@ Module mdSMS
                         Return True
                     Else
                         DebugEventlog.WriteEntry("SMS Modem Failed to initialise with pincode", EventLogEntryType.Error)
+                        newrs232.Close()
                         Return False
                     End If
                 End If
             Else
                 DebugEventlog.WriteEntry("Can't Initialize communication to com port", EventLogEntryType.Error)
+                newrs232.Close()
                 Return False
             End If
 
