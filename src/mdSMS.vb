@@ -356,9 +356,9 @@ End Module
                     Dim RemoteEP As New System.Net.IPEndPoint(Net.IPAddress.Any, remotePort)
                     Dim buffer As Byte() = New Byte(1024) {}
                     buffer = UDPServer.Receive(RemoteEP)
-                    If buffer.Length = 0 Then Exit Sub
+                    If buffer.Length = 0 Then Continue While
                     Dim retval As String = System.Text.Encoding.ASCII.GetString(buffer)
-                    If retval.Length = 0 Then Exit Sub
+                    If retval.Length = 0 Then Continue While
                     Dim time As DateTime = DateTime.Now
 
                     Dim data As String = retval

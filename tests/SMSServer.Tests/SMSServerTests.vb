@@ -21,6 +21,7 @@ Public Class SMSServerTests
             Dim server As New Global.SMSServer.SMSServer()
             server.StartSMSServer()
             Using client As New UdpClient()
+                client.Send(New Byte() {}, 0, "127.0.0.1", port)
                 client.Send(Text.Encoding.ASCII.GetBytes("4712345678:Hello" & vbCr), 17, "127.0.0.1", port)
                 client.Send(Text.Encoding.ASCII.GetBytes("4787654321:World" & vbCr), 17, "127.0.0.1", port)
                 Assert.Equal({"SMS to 4712345678: Hello", "SMS to 4787654321: World"}, modem.WaitFor(2))
