@@ -364,8 +364,13 @@ End Module
                     Dim data As String = retval
                     Dim source = RemoteEP.Address.ToString
 
+                    Dim nIndex As Integer = InStr(data, ":")
                     Try
-                        RaiseEvent DataRecieved(time, source.ToString, data.ToString)
+                        If nIndex > 0 AndAlso IsNumeric(Microsoft.VisualBasic.Left(data, nIndex - 1)) Then
+                            RaiseEvent DataRecieved(time, source.ToString, data.ToString)
+                        Else
+                            RaiseEvent WrongDataRecieved(source.ToString, data.ToString)
+                        End If
                     Catch ex As Exception
                         ex = Nothing
                     End Try

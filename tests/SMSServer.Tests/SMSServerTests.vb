@@ -22,10 +22,12 @@ Public Class SMSServerTests
             server.StartSMSServer()
             Using client As New UdpClient()
                 client.Send(New Byte() {}, 0, "127.0.0.1", port)
+                client.Send(Text.Encoding.ASCII.GetBytes("Peter:Hello"), 11, "127.0.0.1", port)
                 client.Send(Text.Encoding.ASCII.GetBytes("4712345678:Hello" & vbCr), 17, "127.0.0.1", port)
                 client.Send(Text.Encoding.ASCII.GetBytes("4787654321:World" & vbCr), 17, "127.0.0.1", port)
                 Assert.Equal({"SMS to 4712345678: Hello", "SMS to 4787654321: World"}, modem.WaitFor(2))
                 Threading.Thread.Sleep(1000) ' the modem confirms the last SMS
+                Assert.Equal(0, SMSQueue.Count)
                 server.StopSMSServer()
                 client.Send(Text.Encoding.ASCII.GetBytes("4712345678:Again"), 16, "127.0.0.1", port)
                 Threading.Thread.Sleep(11000)
