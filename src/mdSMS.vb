@@ -212,7 +212,13 @@ Module mdSMS
                         newrs232.WriteLine(Chr(26))
                         If checkStatus("+CMGS:") Then
                             Console.WriteLine("+CMGS: Received")
+                        Else
+                            If DebugToEventLog Then DebugEventlog.WriteEntry("SMS Server failed to Send SMS to " & MobileNr & " Message : " & SMSMessage, EventLogEntryType.Error)
+                            Return False
                         End If
+                    Else
+                        If DebugToEventLog Then DebugEventlog.WriteEntry("SMS Server failed to Send SMS to " & MobileNr & " Message : " & SMSMessage, EventLogEntryType.Error)
+                        Return False
                     End If
                 Else
                     If DebugToEventLog Then DebugEventlog.WriteEntry("SMS Server failed to Send SMS to " & MobileNr & " Message : " & SMSMessage, EventLogEntryType.Error)

@@ -3,7 +3,8 @@
 ' can give it a pseudo-terminal:
 '   socat pty,raw,echo=0,link=/tmp/ttyModem EXEC:"mono Modem.exe 1234"
 ' The argument is the SIM's PIN; with none, no PIN is asked. Each SMS that it takes is
-' written as "SMS to number: text" on standard error. It ends when its input closes.
+' written as "SMS to number: text" on standard error; a number that is not digits, after an
+' optional "+", is refused with ERROR. It ends when its input closes.
 Module Modem
     Private pin As String
     Private pinGiven As Boolean
@@ -44,7 +45,7 @@ Module Modem
         ElseIf command = "AT+CPIN=""" & pin & """" Then
             pinGiven = True
             Answer("OK" & vbCrLf)
-        ElseIf command.StartsWith("AT+CMGS=""") AndAlso command.EndsWith("""") AndAlso command.Length > 10 Then
+        ElseIf command.StartsWith("AT+CMGS=""") AndAlso command.EndsWith("""") AndAlso command.Length > 10 AndAlso Not command.Substring(9, command.Length - 10).TrimStart("+"c) Like "*[!0-9]*" Then
             Answer("> ")
             Return command.Substring(9, command.Length - 10)
         Else

@@ -67,6 +67,7 @@ Public Class SMSServerTests
             Assert.True(InitComm())
             Assert.False(ParseSMSEvent("4712345678 Hello"))
             Assert.False(ParseSMSEvent("Peter:Hello"))
+            Assert.False(ParseSMSEvent("47.12345678:Hello")) ' the modem refuses the number
             Assert.True(ParseSMSEvent("4712345678:" & New String("x"c, 200)))
             Assert.Equal({"SMS to 4712345678: " & New String("x"c, 150)}, modem.WaitFor(1))
         End Using
