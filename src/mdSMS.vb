@@ -18,7 +18,7 @@ Module mdSMS
     Public DebugEventlog As New System.Diagnostics.EventLog
     Public DebugToEventLog As Boolean
     Public statusTimer As New System.Timers.Timer()
-    Public SMSQueue As Queue = New Queue
+    Public SMSQueue As Queue = Queue.Synchronized(New Queue)
     Public StartProg As New smsServerSocket()
 
 #Region "Startup/shutdown/Initialisation"
