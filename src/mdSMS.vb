@@ -11,6 +11,7 @@ Module mdSMS
     Public remotePort As Integer
     Public Comport, pinkode As String
     Private buffer As String
+    Private bufferLock As New Object
     Private checkSMSQueueThread As Thread
     Private checkSMSQueueThreadStart As System.Threading.ThreadStart = New System.Threading.ThreadStart(AddressOf checkSMSQueue)
     Public newrs232 As OpenNETCF.IO.Ports.SerialPort
@@ -95,7 +96,9 @@ Module mdSMS
 
     Private Sub rs232Datareceived(ByVal sender As Object, ByVal e As OpenNETCF.IO.Ports.SerialReceivedEventArgs)
         Try
-            buffer = buffer & newrs232.ReadExisting
+            SyncLock bufferLock
+                buffer = buffer & newrs232.ReadExisting
+            End SyncLock
             System.Console.WriteLine("Data Received " & buffer)
         Catch ex As Exception
             If DebugToEventLog Then DebugEventlog.WriteEntry("Error in rs232Datareceived " & ex.Message, EventLogEntryType.Error)
@@ -248,7 +251,9 @@ Module mdSMS
         Try
             statusTimer.Interval = 5000
             statusTimer.Enabled = True
-            buffer = ""
+            SyncLock bufferLock
+                buffer = ""
+            End SyncLock
             recvStatus = True
             Do
                 If recvStatus = False Then
