@@ -359,28 +359,22 @@ End Module
 
         Public Sub SMSServer()
             Try
-                Dim encASCII As System.Text.Encoding
-                encASCII = System.Text.Encoding.ASCII
-                Dim encUnicode As System.Text.Encoding
-                encUnicode = System.Text.Encoding.ASCII
                 While True
                     Dim RemoteEP As New System.Net.IPEndPoint(Net.IPAddress.Any, remotePort)
-                    Dim buffer As Byte() = New Byte(1024) {}
-                    buffer = UDPServer.Receive(RemoteEP)
+                    Dim buffer As Byte() = UDPServer.Receive(RemoteEP)
                     If buffer.Length = 0 Then Continue While
-                    Dim retval As String = System.Text.Encoding.ASCII.GetString(buffer)
-                    If retval.Length = 0 Then Continue While
+                    Dim data As String = System.Text.Encoding.ASCII.GetString(buffer)
+                    If data.Length = 0 Then Continue While
                     Dim time As DateTime = DateTime.Now
 
-                    Dim data As String = retval
                     Dim source = RemoteEP.Address.ToString
 
                     Dim nIndex As Integer = InStr(data, ":")
                     Try
                         If nIndex > 0 AndAlso IsNumeric(Microsoft.VisualBasic.Left(data, nIndex - 1)) Then
-                            RaiseEvent DataRecieved(time, source.ToString, data.ToString)
+                            RaiseEvent DataRecieved(time, source, data)
                         Else
-                            RaiseEvent WrongDataRecieved(source.ToString, data.ToString)
+                            RaiseEvent WrongDataRecieved(source, data)
                         End If
                     Catch ex As Exception
                         ex = Nothing
