@@ -63,7 +63,7 @@ Module mdSMS
             AddHandler newrs232.ErrorEvent, New OpenNETCF.IO.Ports.SerialErrorEventHandler(AddressOf rs232ErrorEvent)
             newrs232.Open()
 
-            newrs232.WriteLine("AT" & Chr(13))
+            newrs232.WriteLine("AT" & vbCr)
             If checkStatus("OK") Then
                 DebugEventlog.WriteEntry("Com port Initialized", EventLogEntryType.Information)
                 newrs232.WriteLine("AT+CPIN?")
@@ -205,13 +205,13 @@ Module mdSMS
 
     Public Function SendSMS(ByVal MobileNr As String, ByVal SMSMessage As String) As Boolean
         Try
-            newrs232.WriteLine("AT" & Chr(13))
+            newrs232.WriteLine("AT" & vbCr)
             If checkStatus("OK") Then
-                newrs232.WriteLine("AT+CMGF=1" & Chr(13))
+                newrs232.WriteLine("AT+CMGF=1" & vbCr)
                 If checkStatus("OK") Then
-                    newrs232.WriteLine("AT+CMGS=""" & MobileNr & """" & Chr(13))
+                    newrs232.WriteLine("AT+CMGS=""" & MobileNr & """" & vbCr)
                     If checkStatus(">") Then
-                        newrs232.WriteLine(SMSMessage & Chr(13))
+                        newrs232.WriteLine(SMSMessage & vbCr)
                         newrs232.WriteLine(Chr(26))
                         If checkStatus("+CMGS:") Then
                             Console.WriteLine("+CMGS: Received")
@@ -316,7 +316,7 @@ End Module
         Public Sub DataRecived(ByVal time As Date, ByVal source As String, ByVal data As String)
             Try
                 Try
-                    data = data.Replace(Chr(13), "")
+                    data = data.Replace(vbCr, "")
                     SMSQueue.Enqueue(data)
                 Catch ex As Exception
 
