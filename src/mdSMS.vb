@@ -123,7 +123,7 @@ Module mdSMS
     Public Sub getRegistrySettings()
         Dim RegSub As RegistryKey
         Try
-            RegSub = Registry.LocalMachine.CreateSubKey("SOFTWARE\\SYRERIX\\SMSServer")
+            RegSub = Registry.LocalMachine.CreateSubKey("SOFTWARE\SYRERIX\SMSServer")
             remotePort = CInt(RegSub.GetValue("RemotePort"))
             If remotePort <= 0 Then
                 RegSub.SetValue("RemotePort", 3896)

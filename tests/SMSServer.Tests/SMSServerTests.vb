@@ -1,6 +1,6 @@
 ' mdSMS's state is shared, so its tests stand in one class and run one after another.
 Public Class SMSServerTests
-    Private Const SettingsKey As String = "SOFTWARE\\SYRERIX\\SMSServer"
+    Private Const SettingsKey As String = "SOFTWARE\SYRERIX\SMSServer"
 
     Shared Sub New()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "SMSServer.Tests.registry"))
